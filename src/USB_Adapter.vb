@@ -391,7 +391,6 @@ Public Class USB_Adapter
     Public Function register() As Status
         If mUsbHid.deviceIsAttached() Then
             mDeviceAttached = True
-            mStats.numDriverError = mStats.numDriverError + 1
             Return Status.success
         Else
             mDeviceAttached = False
@@ -871,6 +870,7 @@ Public Class USB_Adapter
 
             mDebugFile.Close()
             mDebugCapture = False
+            Return True
         End If
 
     End Function

@@ -426,16 +426,19 @@ Public Class USB_Adapter
         End If
 
         ' Wait for Hid to not be busy
-        While (mUsbHidInUse = True)
-            ' Sleep(0) gives up the rest of the time slice to other ready threads. The loop has no
-            ' timeout.
-            System.Threading.Thread.Sleep(0)
-        End While
+        SyncLock mUsbHid
+            While (mUsbHidInUse = True)
+                ' Sleep(0) gives up the rest of the time slice to other ready threads. The loop has
+                ' no timeout.
+                System.Threading.Thread.Sleep(0)
+            End While
 
-        ' Every return path after this point sets mUsbHidInUse back to False. A path that returned
-        ' with it still True would leave every later call spinning in the wait loop forever. The
-        ' same rule holds in each command method below.
-        mUsbHidInUse = True
+            ' Every return path after this point sets mUsbHidInUse back to False. A path that
+            ' returned with it still True would leave every later call spinning in the wait loop
+            ' forever. The lock lets only one thread at a time see the flag clear and set it. The
+            ' same rules hold in each command method below.
+            mUsbHidInUse = True
+        End SyncLock
 
         ' Dim outBuf(64) creates 65 elements, 0 through 64. Only the first 64 are sent, so index
         ' 64 is never transmitted. Unused bytes stay 0.
@@ -504,11 +507,13 @@ Public Class USB_Adapter
         End If
 
         ' Wait for Hid to not be busy
-        While (mUsbHidInUse = True)
-            System.Threading.Thread.Sleep(0)
-        End While
+        SyncLock mUsbHid
+            While (mUsbHidInUse = True)
+                System.Threading.Thread.Sleep(0)
+            End While
 
-        mUsbHidInUse = True
+            mUsbHidInUse = True
+        End SyncLock
 
         Dim outBuf(64) As Byte
         outBuf(0) = UsbCommand.i2cRead
@@ -577,11 +582,13 @@ Public Class USB_Adapter
         End If
 
         ' Wait for Hid to not be busy
-        While (mUsbHidInUse = True)
-            System.Threading.Thread.Sleep(0)
-        End While
+        SyncLock mUsbHid
+            While (mUsbHidInUse = True)
+                System.Threading.Thread.Sleep(0)
+            End While
 
-        mUsbHidInUse = True
+            mUsbHidInUse = True
+        End SyncLock
 
         Dim outBuf(64) As Byte
         outBuf(0) = UsbCommand.i2cRead
@@ -639,11 +646,13 @@ Public Class USB_Adapter
         End If
 
         ' Wait for Hid to not be busy
-        While (mUsbHidInUse = True)
-            System.Threading.Thread.Sleep(0)
-        End While
+        SyncLock mUsbHid
+            While (mUsbHidInUse = True)
+                System.Threading.Thread.Sleep(0)
+            End While
 
-        mUsbHidInUse = True
+            mUsbHidInUse = True
+        End SyncLock
 
         ' Build the output packet
         Dim outBuf(64) As Byte
@@ -692,11 +701,13 @@ Public Class USB_Adapter
         End If
 
         ' Wait for Hid to not be busy
-        While (mUsbHidInUse = True)
-            System.Threading.Thread.Sleep(0)
-        End While
+        SyncLock mUsbHid
+            While (mUsbHidInUse = True)
+                System.Threading.Thread.Sleep(0)
+            End While
 
-        mUsbHidInUse = True
+            mUsbHidInUse = True
+        End SyncLock
 
         ' Build the output packet
         Dim outBuf(64) As Byte
@@ -745,11 +756,13 @@ Public Class USB_Adapter
         End If
 
         ' Wait for Hid to not be busy
-        While (mUsbHidInUse = True)
-            System.Threading.Thread.Sleep(0)
-        End While
+        SyncLock mUsbHid
+            While (mUsbHidInUse = True)
+                System.Threading.Thread.Sleep(0)
+            End While
 
-        mUsbHidInUse = True
+            mUsbHidInUse = True
+        End SyncLock
 
         ' Build the output packet
         Dim outBuf(64) As Byte
@@ -798,11 +811,13 @@ Public Class USB_Adapter
         End If
 
         ' Wait for Hid to not be busy
-        While (mUsbHidInUse = True)
-            System.Threading.Thread.Sleep(0)
-        End While
+        SyncLock mUsbHid
+            While (mUsbHidInUse = True)
+                System.Threading.Thread.Sleep(0)
+            End While
 
-        mUsbHidInUse = True
+            mUsbHidInUse = True
+        End SyncLock
 
         ' Build the output packet
         Dim outBuf(64) As Byte
@@ -886,11 +901,13 @@ Public Class USB_Adapter
         End If
 
         ' Wait for Hid to not be busy
-        While (mUsbHidInUse = True)
-            System.Threading.Thread.Sleep(0)
-        End While
+        SyncLock mUsbHid
+            While (mUsbHidInUse = True)
+                System.Threading.Thread.Sleep(0)
+            End While
 
-        mUsbHidInUse = True
+            mUsbHidInUse = True
+        End SyncLock
 
         ' Build the output packet
         Dim outBuf(64) As Byte
@@ -938,11 +955,13 @@ Public Class USB_Adapter
 
 
         ' Wait for Hid to not be busy
-        While (mUsbHidInUse = True)
-            System.Threading.Thread.Sleep(0)
-        End While
+        SyncLock mUsbHid
+            While (mUsbHidInUse = True)
+                System.Threading.Thread.Sleep(0)
+            End While
 
-        mUsbHidInUse = True
+            mUsbHidInUse = True
+        End SyncLock
 
         ' Build the output packet
         Dim outBuf(64) As Byte
@@ -1035,11 +1054,13 @@ Public Class USB_Adapter
         End If
 
         ' Wait for Hid to not be busy
-        While (mUsbHidInUse = True)
-            System.Threading.Thread.Sleep(0)
-        End While
+        SyncLock mUsbHid
+            While (mUsbHidInUse = True)
+                System.Threading.Thread.Sleep(0)
+            End While
 
-        mUsbHidInUse = True
+            mUsbHidInUse = True
+        End SyncLock
 
         ' Build the output packet
         Dim outBuf(64) As Byte
@@ -1087,11 +1108,13 @@ Public Class USB_Adapter
         End If
 
         ' Wait for driver to be idle
-        While (mUsbHidInUse = True)
-            System.Threading.Thread.Sleep(0)
-        End While
+        SyncLock mUsbHid
+            While (mUsbHidInUse = True)
+                System.Threading.Thread.Sleep(0)
+            End While
 
-        mUsbHidInUse = True
+            mUsbHidInUse = True
+        End SyncLock
 
         ' Build the output packet
         Dim outBuf(64) As Byte
@@ -1208,11 +1231,13 @@ Public Class USB_Adapter
         End If
 
         ' Wait for Hid to not be busy
-        While (mUsbHidInUse = True)
-            System.Threading.Thread.Sleep(0)
-        End While
+        SyncLock mUsbHid
+            While (mUsbHidInUse = True)
+                System.Threading.Thread.Sleep(0)
+            End While
 
-        mUsbHidInUse = True
+            mUsbHidInUse = True
+        End SyncLock
 
         ' Build the output packet
         Dim outBuf(64) As Byte
@@ -1292,11 +1317,13 @@ Public Class USB_Adapter
         End If
 
         ' Wait for Hid to not be busy
-        While (mUsbHidInUse = True)
-            System.Threading.Thread.Sleep(0)
-        End While
+        SyncLock mUsbHid
+            While (mUsbHidInUse = True)
+                System.Threading.Thread.Sleep(0)
+            End While
 
-        mUsbHidInUse = True
+            mUsbHidInUse = True
+        End SyncLock
 
         ' Build the output packet
         Dim outBuf(64) As Byte

@@ -1368,9 +1368,10 @@ Public Class USB_Adapter
 
 
 ''' <summary>
-''' Sends one 64-byte report and blocks until dataRxDone becomes True. There is no timeout, so if
-''' that flag never turns True the call never returns. inBuf must hold at least 64 elements, because
-''' indexes 0 to 63 are read for the log and 64 bytes are handed to the exchange.
+''' Sends one 64-byte report and blocks until dataRxDone becomes True. Returns False when the
+''' exchange fails: the adapter is gone or its response doesn't come within the transport's
+''' timeout. inBuf must hold at least 64 elements, because indexes 0 to 63 are read for the log and
+''' 64 bytes are handed to the exchange.
 ''' </summary>
 Public Function sendAndReceive(ByVal inBuf() As Byte) As Boolean
         mRetries = 0
@@ -1410,7 +1411,11 @@ Public Function sendAndReceive(ByVal inBuf() As Byte) As Boolean
         ' The flag is cleared before the exchange starts so the wait loop below only ends on a
         ' completion from this exchange.
         dataRxDone = False
-        mUsbHid.ExchangeInputAndOutputReports(inBuf, 64, rxBuffer, 0)
+        Try
+            mUsbHid.ExchangeInputAndOutputReports(inBuf, 64, rxBuffer, 0)
+        Catch ex As Exception
+            Return False
+        End Try
 
         While (dataRxDone = False)
             ' mRetries counts spin iterations of this wait, not resends. It is reset to 0 at the

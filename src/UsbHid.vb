@@ -30,22 +30,31 @@ Public Class UsbHid
     End Function
 
     ''' <summary>
-    ''' Writes the report ID and length bytes of outputReport, then waits with no timeout for one
-    ''' input report, copies it less its report ID into inputReport and sets dataRxDone.
+    ''' Writes the report ID and length bytes of outputReport, then waits up to 3 seconds for one
+    ''' input report, copies it less its report ID into inputReport and sets dataRxDone. Throws when
+    ''' the adapter is gone or no report comes in time.
     ''' </summary>
     Public Sub ExchangeInputAndOutputReports(ByVal outputReport() As Byte, ByVal length As Integer, ByVal inputReport() As Byte, ByVal reportID As Byte)
-        If mStream Is Nothing Then
-            mStream = devices.GetHidDevices(mVendorID, mProductID).First().Open()
-            mStream.ReadTimeout = System.Threading.Timeout.Infinite
-        End If
+        Try
+            If mStream Is Nothing Then
+                mStream = devices.GetHidDevices(mVendorID, mProductID).First().Open()
+                mStream.ReadTimeout = 3000
+            End If
 
-        Dim report(length) As Byte
-        report(0) = reportID
-        Array.Copy(outputReport, 0, report, 1, length)
-        mStream.Write(report)
+            Dim report(length) As Byte
+            report(0) = reportID
+            Array.Copy(outputReport, 0, report, 1, length)
+            mStream.Write(report)
 
-        Dim response() As Byte = mStream.Read()
-        Array.Copy(response, 1, inputReport, 0, Math.Min(response.Length - 1, inputReport.Length))
-        dataRxDone = True
+            Dim response() As Byte = mStream.Read()
+            Array.Copy(response, 1, inputReport, 0, Math.Min(response.Length - 1, inputReport.Length))
+            dataRxDone = True
+        Catch
+            ' The next exchange opens the adapter anew, so a response that comes late is not taken
+            ' for the next one's.
+            mStream?.Dispose()
+            mStream = Nothing
+            Throw
+        End Try
     End Sub
 End Class

@@ -67,4 +67,22 @@ Public Class ErrorPathTests
         Assert.Equal(2, stats.numGeneralFailure)
         Assert.Equal(0, stats.numI2cWrite + stats.numI2cRead)
     End Sub
+
+    <Fact>
+    Public Sub unpluggedAdapterOrLostResponseIsADriverErrorAndLaterCallsGoOn()
+        Dim lines As Byte
+        UsbHid.devices = New StandInDeviceList()
+        Assert.Equal(USB_Adapter.Status.driverError, mAdapter.gpioWrite(&H3C))
+
+        UsbHid.devices = New StandInDeviceList(mStandIn)
+        Assert.Equal(USB_Adapter.Status.success, mAdapter.gpioWrite(&H3C))
+        mStandIn.responding = False
+        Dim lost As Task(Of USB_Adapter.Status) = Task.Run(Function() mAdapter.gpioRead(lines))
+        Assert.True(lost.Wait(10000))
+        Assert.Equal(USB_Adapter.Status.driverError, lost.Result)
+
+        mStandIn.responding = True
+        Assert.Equal(USB_Adapter.Status.success, mAdapter.gpioRead(lines))
+        Assert.Equal(&H3C, lines)
+    End Sub
 End Class

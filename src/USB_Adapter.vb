@@ -403,7 +403,7 @@ Public Class USB_Adapter
         Return Status.unsupportedFeature
     End Function
 
-    Public Function i2cWrite(ByVal devAddr As Byte, ByVal command As Byte, ByVal dataLen As Integer, ByVal data As Byte) As Status
+    Public Function i2cWrite(ByVal devAddr As Byte, ByVal command As Byte, ByVal dataLen As Integer, ByVal ParamArray data() As Byte) As Status
         debug("Entering i2cWrite()")
 
         If mDeviceAttached = False Then
@@ -418,8 +418,9 @@ Public Class USB_Adapter
             Return Status.invalidAddress
         End If
 
-        ' The length is limited to 1..61 bytes per transfer.
-        If (dataLen < 1) Or (dataLen > 61) Then
+        ' The length is limited to 1..60 bytes per transfer, the room after the 4 header bytes, and
+        ' to the bytes given.
+        If (dataLen < 1) Or (dataLen > 60) Or (dataLen > data.Length) Then
             debug("i2cWrite: invalid length: " & dataLen)
             mStats.numInvalidLength = mStats.numInvalidLength + 1
             Return Status.invalidLength
@@ -450,7 +451,9 @@ Public Class USB_Adapter
         outBuf(1) = CByte(devAddr * 2)
         outBuf(2) = command
         outBuf(3) = dataLen
-        outBuf(4) = data
+        For i = 0 To dataLen - 1
+            outBuf(i + 4) = data(i)
+        Next
 
         ' send to the adapter & receive a response
         If sendAndReceive(outBuf) = False Then

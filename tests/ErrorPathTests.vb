@@ -33,7 +33,8 @@ Public Class ErrorPathTests
         Assert.Equal(USB_Adapter.Status.invalidAddress, mAdapter.i2cWrite(0, 0, 1, 0))
         Assert.Equal(USB_Adapter.Status.invalidAddress, mAdapter.i2cRead(128, 0, 1, value))
         Assert.Equal(USB_Adapter.Status.invalidAddress, mAdapter.i2cRead_auto(0, 0, 1, data))
-        Assert.Equal(USB_Adapter.Status.invalidLength, mAdapter.i2cWrite(&H50, 0, 62, 0))
+        Assert.Equal(USB_Adapter.Status.invalidLength, mAdapter.i2cWrite(&H50, 0, 61, data))
+        Assert.Equal(USB_Adapter.Status.invalidLength, mAdapter.i2cWrite(&H50, 0, 2, 0))
         Assert.Equal(USB_Adapter.Status.invalidLength, mAdapter.i2cRead(&H50, 0, 0, value))
         Assert.Equal(USB_Adapter.Status.invalidLength, mAdapter.i2cRead_auto(&H50, 0, 62, data))
         Assert.Equal(USB_Adapter.Status.success, mAdapter.i2cRead_auto(&H50, 0, 61, data))
@@ -41,7 +42,7 @@ Public Class ErrorPathTests
         Dim stats As USB_Adapter.StatsBlock
         mAdapter.getStatistics(stats)
         Assert.Equal(3, stats.numInvalidAddress)
-        Assert.Equal(3, stats.numInvalidLength)
+        Assert.Equal(4, stats.numInvalidLength)
     End Sub
 
     <Fact>

@@ -40,9 +40,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub i2cReadAutoReadsTheWholeBlock()
-        mAdapter.i2cWrite(&H50, &H20, 1, 7)
-        mAdapter.i2cWrite(&H50, &H21, 1, 8)
-        mAdapter.i2cWrite(&H50, &H22, 1, 9)
+        Assert.Equal(USB_Adapter.Status.success, mAdapter.i2cWrite(&H50, &H20, 3, 7, 8, 9))
         Dim data(2) As Byte
         Assert.Equal(USB_Adapter.Status.success, mAdapter.i2cRead_auto(&H50, &H20, 3, data))
         Assert.Equal(New Byte() {7, 8, 9}, data)

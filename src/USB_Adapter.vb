@@ -998,7 +998,7 @@ Public Class USB_Adapter
         Else
             mUsbHidInUse = False
             debug("setReset: error received from target device")
-            mStats.numDriverError = mStats.numDriverError + 1
+            mStats.numGeneralFailure = mStats.numGeneralFailure + 1
             Return Status.generalFailure
         End If
     End Function
@@ -1277,7 +1277,7 @@ Public Class USB_Adapter
         If rxBuffer(1) <> 0 Then
             mUsbHidInUse = False
             debug("writeEeprom: error received from target device")
-            mStats.numDriverError = mStats.numDriverError + 1
+            mStats.numGeneralFailure = mStats.numGeneralFailure + 1
             Return Status.generalFailure
         End If
 

@@ -1266,7 +1266,7 @@ Public Class USB_Adapter
         End If
 
         ' Check response from the adapter
-        If (rxBuffer(0) <> UsbCommand.gpioRead_P3_4_Response) Then
+        If (rxBuffer(0) <> UsbCommand.eepromBlockWriteResponse) Then
             mUsbHidInUse = False
             debug("writeEeprom: invalid opcode in response from adapter")
             mStats.numDriverError = mStats.numDriverError + 1

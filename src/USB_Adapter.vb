@@ -1370,13 +1370,13 @@ Public Class USB_Adapter
     End Function
 
 
-''' <summary>
-''' Sends one 64-byte report and blocks until dataRxDone becomes True. Returns False when the
-''' exchange fails: the adapter is gone or its response doesn't come within the transport's
-''' timeout. inBuf must hold at least 64 elements, because indexes 0 to 63 are read for the log and
-''' 64 bytes are handed to the exchange.
-''' </summary>
-Public Function sendAndReceive(ByVal inBuf() As Byte) As Boolean
+    ''' <summary>
+    ''' Sends one 64-byte report and blocks until dataRxDone becomes True. Returns False when the
+    ''' exchange fails: the adapter is gone or its response doesn't come within the transport's
+    ''' timeout. inBuf must hold at least 64 elements, because indexes 0 to 63 are read for the log
+    ''' and 64 bytes are handed to the exchange.
+    ''' </summary>
+    Public Function sendAndReceive(ByVal inBuf() As Byte) As Boolean
         mRetries = 0
 
         Dim i As Int32

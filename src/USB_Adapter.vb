@@ -351,7 +351,7 @@ Public Class USB_Adapter
     Private mPecEnabled As Boolean
     Private mDeviceAttached As Boolean
     Private mUsbHidInUse As Boolean
-    Private mRetries As Integer
+    Private mReceiveWaitSpins As Integer
     Private mDebugCapture As Boolean
     Private mDebugFile As System.IO.StreamWriter
     Private mBusSpeed As BusSpeed
@@ -378,7 +378,7 @@ Public Class USB_Adapter
         mUsbHid = New UsbHid(MyProductID, MyVendorID)
         mDeviceAttached = mUsbHid.deviceIsAttached()
         mUsbHidInUse = False
-        mRetries = 0
+        mReceiveWaitSpins = 0
         mDebugCapture = False
         mBusSpeed = BusSpeed.speed100KHz
         clearStatistics()
@@ -1377,7 +1377,7 @@ Public Class USB_Adapter
     ''' and 64 bytes are handed to the exchange.
     ''' </summary>
     Public Function sendAndReceive(ByVal inBuf() As Byte) As Boolean
-        mRetries = 0
+        mReceiveWaitSpins = 0
 
         Dim i As Int32
 
@@ -1421,9 +1421,7 @@ Public Class USB_Adapter
         End Try
 
         While (dataRxDone = False)
-            ' mRetries counts spin iterations of this wait, not resends. It is reset to 0 at the
-            ' start of every exchange.
-            mRetries = mRetries + 1
+            mReceiveWaitSpins = mReceiveWaitSpins + 1
             System.Threading.Thread.Sleep(0)
         End While
         ' The flag is cleared again so the next exchange starts from False.

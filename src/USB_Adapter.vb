@@ -1247,7 +1247,7 @@ Public Class USB_Adapter
         outBuf(0) = UsbCommand.eepromBlockWrite
         ' The address is sent high byte first. For example, 0x1234 goes out as 0x12 in byte 1 and
         ' 0x34 in byte 2.
-        outBuf(1) = CByte(((address >> 8) And &HFF))
+        outBuf(1) = CByte((address >> 8) And &HFF)
         outBuf(2) = CByte(address And &HFF)
         outBuf(3) = numBytes
 
@@ -1331,7 +1331,7 @@ Public Class USB_Adapter
         ' Build the output packet
         Dim outBuf(64) As Byte
         outBuf(0) = UsbCommand.eepromBlockRead
-        outBuf(1) = CByte(((address >> 8) And &HFF))
+        outBuf(1) = CByte((address >> 8) And &HFF)
         outBuf(2) = CByte(address And &HFF)
         outBuf(3) = numBytes
 
